@@ -33,6 +33,8 @@ Namespace DotNetNuke.Framework
 
         Private Sub Page_Init(ByVal sender As Object, ByVal e As EventArgs) Handles MyBase.Init
             Dim file As String
+            ' The settings page is the portal's own admin page: only the editor opens it.
+            If Request.QueryString("ctl") = "Module" And User.Identity.Name <> "admin" Then Response.Redirect(Common.Globals.NavigateURL(), True)
             Select Case Request.QueryString("ctl")
                 Case "Edit" : file = "StockTickerEdit.ascx"
                 Case "Manage" : file = "StockTickerManage.ascx"
