@@ -95,6 +95,14 @@ Public Class Browser
         PostBack("cmdSignIn", "txtUserName", userName)
     End Sub
 
+    ' Signs the editor in and saves the settings as they load, which points the module at this
+    ' site's quote-service stand-in.
+    Public Sub SignInAsEditor()
+        SignIn("admin")
+        Open("/Default.aspx?ctl=Module")
+        PostBack("cmdUpdate")
+    End Sub
+
     Public Sub AddSymbol(ByVal symbol As String, ByVal sortOrder As String)
         Open("/Default.aspx?ctl=Edit")
         PostBack("ctr1$cmdUpdate", "ctr1$txtSymbol", symbol, "ctr1$txtSortOrder", sortOrder)

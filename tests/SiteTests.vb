@@ -22,7 +22,7 @@ Public Class SiteTests
     Public Sub EditorAddsSharedSymbolsAndTheValidatorsRefuseBadOnes()
         Using site As New Site
             Dim browser As New Browser(site)
-            browser.SignIn("admin")
+            browser.SignInAsEditor()
             browser.AddSymbol("IBM", "2")
             Assert.Equal("/Default.aspx", browser.Url)
             browser.AddSymbol("MSFT", "1")
@@ -40,7 +40,7 @@ Public Class SiteTests
     Public Sub EditorEditsASymbolThroughItsManageLink()
         Using site As New Site
             Dim browser As New Browser(site)
-            browser.SignIn("admin")
+            browser.SignInAsEditor()
             browser.AddSymbol("IBM", "2")
             browser.Open(browser.ManageRows()(0)(1))
             Assert.Contains("value=""IBM""", browser.Html)
@@ -53,7 +53,7 @@ Public Class SiteTests
     Public Sub EditorDeletesASymbolAfterTheBrowserConfirms()
         Using site As New Site
             Dim browser As New Browser(site)
-            browser.SignIn("admin")
+            browser.SignInAsEditor()
             browser.AddSymbol("IBM", "2")
             browser.AddSymbol("MSFT", "1")
             browser.Open(browser.ManageRows()(1)(1))
@@ -68,7 +68,7 @@ Public Class SiteTests
     Public Sub ManageListsTheEditorsSymbolsAndSendsAnonymousVisitorsBack()
         Using site As New Site
             Dim admin As New Browser(site)
-            admin.SignIn("admin")
+            admin.SignInAsEditor()
             admin.AddSymbol("IBM", "1")
             Assert.Equal("IBM:1", Rows(admin))
             Assert.Contains("lnkAddNew"" href=""/Default.aspx?ctl=Edit""", admin.Html)
@@ -113,7 +113,7 @@ Public Class SiteTests
     Public Sub UsersKeepTheirOwnSymbolsWhenPersonalisationIsAllowed()
         Using site As New Site
             Dim admin As New Browser(site)
-            admin.SignIn("admin")
+            admin.SignInAsEditor()
             admin.AddSymbol("IBM", "1")
             Dim ann As New Browser(site)
             ann.SignIn("ann")
