@@ -21,7 +21,7 @@ Public Class Site
             root = IO.Path.GetDirectoryName(root.TrimEnd("/"c))
         End While
         IO.Directory.CreateDirectory(Folder)
-        server = Diagnostics.Process.Start(New Diagnostics.ProcessStartInfo("bash", String.Format("-c 'exec ""{0}/stubs/run-site"" {1} ""{2}"" > ""{2}.log"" 2>&1'", root, port, Folder)) With {.UseShellExecute = False})
+        server = Diagnostics.Process.Start(New Diagnostics.ProcessStartInfo("bash", String.Format("-c 'exec ""{0}/stubs/run-site"" {1} ""{2}"" > ""{2}/run-site.log"" 2>&1'", root, port, Folder)) With {.UseShellExecute = False})
         Dim started As DateTime = DateTime.Now
         Do
             Try
