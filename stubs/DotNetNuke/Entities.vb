@@ -189,7 +189,7 @@ Namespace DotNetNuke.Entities.Modules
         End Function
 
         Public Function EditUrl(ByVal controlKey As String) As String
-            Return Common.Globals.NavigateURL() & "?ctl=" & HttpUtility.UrlEncode(controlKey)
+            Return Common.Globals.NavigateURL(TabId, Nothing, controlKey)
         End Function
 
         Public Function EditUrl(ByVal keyName As String, ByVal keyValue As String) As String

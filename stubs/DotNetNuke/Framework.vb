@@ -33,8 +33,6 @@ Namespace DotNetNuke.Framework
 
         Private Sub Page_Init(ByVal sender As Object, ByVal e As EventArgs) Handles MyBase.Init
             Dim file As String
-            ' The settings page is the portal's own admin page: only the editor opens it.
-            If Request.QueryString("ctl") = "Module" And User.Identity.Name <> "admin" Then Response.Redirect(Common.Globals.NavigateURL(), True)
             Select Case Request.QueryString("ctl")
                 Case "Edit" : file = "StockTickerEdit.ascx"
                 Case "Manage" : file = "StockTickerManage.ascx"
@@ -47,6 +45,8 @@ Namespace DotNetNuke.Framework
             objModule.TabId = 1
             objModule.TabModuleId = 1
             phModule.Controls.Add(objModule)
+            ' The settings page is the portal's own admin page: only the editor opens it.
+            If TypeOf objModule Is ModuleSettingsBase And Not objModule.IsEditable Then Response.Redirect(Common.Globals.NavigateURL(), True)
             cmdUpdate.Visible = TypeOf objModule Is ModuleSettingsBase
         End Sub
 

@@ -32,12 +32,16 @@ Namespace ElriLio.DNN.Modules.StockTicker.Data
             Return Command(sql, parameters).ExecuteReader(CommandBehavior.CloseConnection)
         End Function
 
-        Private Sub Execute(ByVal sql As String, ByVal ParamArray parameters() As Object)
+        ' Runs sql and returns the first column of its first row, if any.
+        Private Function Execute(ByVal sql As String, ByVal ParamArray parameters() As Object) As Object
             Using cmd As SqliteCommand = Command(sql, parameters)
-                cmd.ExecuteNonQuery()
-                cmd.Connection.Close()
+                Try
+                    Return cmd.ExecuteScalar()
+                Finally
+                    cmd.Connection.Close()
+                End Try
             End Using
-        End Sub
+        End Function
 
         Private Shared Function UserValue(ByVal userId As Integer) As Object
             If Null.IsNull(userId) Then Return DBNull.Value
@@ -61,11 +65,7 @@ Namespace ElriLio.DNN.Modules.StockTicker.Data
         End Function
 
         Public Overrides Function AddStockTicker(ByVal moduleId As Integer, ByVal portalId As Integer, ByVal stockSymbol As String, ByVal sortOrder As Integer, ByVal lastUpdated As DateTime, ByVal symbolValues As String, ByVal UserId As Integer) As Integer
-            Using cmd As SqliteCommand = Command("INSERT INTO StockTicker (ModuleId, PortalId, StockSymbol, SortOrder, LastUpdated, SymbolValues, UserId) VALUES (@ModuleId, @PortalId, @StockSymbol, @SortOrder, @LastUpdated, @SymbolValues, @UserId); SELECT last_insert_rowid();", "@ModuleId", moduleId, "@PortalId", portalId, "@StockSymbol", stockSymbol, "@SortOrder", sortOrder, "@LastUpdated", lastUpdated, "@SymbolValues", symbolValues, "@UserId", UserValue(UserId))
-                Dim itemId As Integer = Convert.ToInt32(cmd.ExecuteScalar())
-                cmd.Connection.Close()
-                Return itemId
-            End Using
+            Return Convert.ToInt32(Execute("INSERT INTO StockTicker (ModuleId, PortalId, StockSymbol, SortOrder, LastUpdated, SymbolValues, UserId) VALUES (@ModuleId, @PortalId, @StockSymbol, @SortOrder, @LastUpdated, @SymbolValues, @UserId); SELECT last_insert_rowid();", "@ModuleId", moduleId, "@PortalId", portalId, "@StockSymbol", stockSymbol, "@SortOrder", sortOrder, "@LastUpdated", lastUpdated, "@SymbolValues", symbolValues, "@UserId", UserValue(UserId)))
         End Function
 
         Public Overrides Sub UpdateStockTicker(ByVal itemId As Integer, ByVal moduleId As Integer, ByVal portalId As Integer, ByVal stockSymbol As String, ByVal sortOrder As Integer, ByVal lastUpdated As DateTime, ByVal symbolValues As String, ByVal UserId As Integer)
