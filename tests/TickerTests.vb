@@ -68,6 +68,7 @@ Public Class TickerTests
             admin.AddSymbol("MSFT", "1")
             admin.AddSymbol("IBM", "2")
             admin.Open("/Default.aspx")
+            Assert.StartsWith("<!DOCTYPE html>", admin.Html.TrimStart())
             Assert.Contains("<h3>Quotes</h3>" & vbLf & "Exception occurred - Please check web service URL within settings.Exception occurred - Please check web service URL within settings." & vbLf & "<i>end</i>", admin.Html)
         End Using
     End Sub

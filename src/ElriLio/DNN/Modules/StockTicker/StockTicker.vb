@@ -600,7 +600,6 @@ Namespace ElriLio.DNN.Modules.StockTicker
                     End Try
                     ctrl.Text = strTemplate
                 Catch ex As Exception
-                    Response.Write(ex.StackTrace.ToString + ex.Message.ToString)
                     ctrl.Text = "Exception occurred - Please check web service URL within settings."
                     If IsEditable Then LogException(ex)
                 End Try
