@@ -10,7 +10,6 @@ Public Class SiteTests
         Using site As New Site
             Dim browser As New Browser(site)
             browser.Open("/Default.aspx")
-            browser.Open("/Default.aspx")
             Assert.DoesNotContain("<a href=""/Default.aspx?ctl=Manage"">", browser.Html)
             browser.SignIn("admin")
             Assert.Contains("<a href=""/Default.aspx?ctl=Edit"">Add Symbol</a>", browser.Html)
