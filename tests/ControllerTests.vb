@@ -1,6 +1,6 @@
 Imports ElriLio.DNN.Modules.StockTicker.Business
 
-' Job 9: StockTickerController through DataProvider.Instance(), as the module calls it.
+' StockTickerController through DataProvider.Instance(), as the module calls it.
 Public Class ControllerTests
 
     Private Shared Function Entry(ByVal moduleId As Integer, ByVal symbol As String, ByVal sortOrder As Integer, ByVal userId As Integer) As StockTickerInfo

@@ -1,4 +1,4 @@
-' Jobs 3 to 8 through a started site, as a user drives its forms.
+' The module's actions, its edit, manage and settings views and users' own lists, through a started site as a user drives its forms.
 Public Class SiteTests
 
     Private Shared Function Rows(ByVal browser As Browser) As String

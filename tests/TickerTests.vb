@@ -1,6 +1,6 @@
 Imports com.drarorio.www
 
-' Jobs 1, 2 and 10: the ticker view and the quote client against the quote-service stand-in.
+' The ticker view and the quote client against the quote-service stand-in.
 Public Class TickerTests
 
     Private Const Template As String = "<p>$(StockSymbol) $(LastTradePrice) $(PriceChange) $(PercentChange) $(CompanyName) $(StockExchange)</p>"
