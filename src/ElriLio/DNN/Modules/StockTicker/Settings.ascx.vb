@@ -106,7 +106,7 @@ Public MustInherit Class Settings
                 End If
 
                 If Not (TabModuleSettings("TickerServiceUrl") Is Nothing) Then
-                    txtUrl.Text = Convert.ToString(Convert.ToString(TabModuleSettings("TickerServiceUrl")))
+                    txtUrl.Text = Convert.ToString(TabModuleSettings("TickerServiceUrl"))
                 Else
                     ' The default service address points at the asmx file in the module folder.
                     ' Outside the site root, the application path is removed from ModulePath. For
@@ -141,7 +141,7 @@ Public MustInherit Class Settings
                 ' keeps the visibility declared in the markup.
                 If Not (TabModuleSettings("HighlightChanges") Is Nothing) Then
                     chkHighlightChanges.Checked = Convert.ToBoolean(TabModuleSettings("HighlightChanges"))
-                    If Convert.ToBoolean(TabModuleSettings("HighlightChanges").ToString) Then
+                    If Convert.ToBoolean(TabModuleSettings("HighlightChanges")) Then
                         pnlCssClass.Visible = True
                     Else
                         pnlCssClass.Visible = False
@@ -210,8 +210,8 @@ Public MustInherit Class Settings
             objModules.UpdateTabModuleSetting(TabModuleID, "TickerFooterTemplate", teFooter.Text)
             objModules.UpdateTabModuleSetting(TabModuleID, "TickerServiceUrl", Me.txtUrl.Text)
             objModules.UpdateTabModuleSetting(TabModuleID, "HighlightChanges", chkHighlightChanges.Checked.ToString)
-            objModules.UpdateTabModuleSetting(TabModuleID, "PosChange", txtPosChange.Text.ToString)
-            objModules.UpdateTabModuleSetting(TabModuleID, "NegChange", txtNegChange.Text.ToString)
+            objModules.UpdateTabModuleSetting(TabModuleID, "PosChange", txtPosChange.Text)
+            objModules.UpdateTabModuleSetting(TabModuleID, "NegChange", txtNegChange.Text)
             objModules.UpdateTabModuleSetting(TabModuleID, "DisplayArrow", chkDisplayArrow.Checked.ToString)
 
             ' The redirect returns to the module's page and ends the response, so nothing after
@@ -267,7 +267,7 @@ Public MustInherit Class Settings
         ' and negative class boxes to match the checkbox.
         Me.lblPosChange.Text = DotNetNuke.Services.Localization.Localization.GetString("lblPosChange.Text", Me.LocalResourceFile)
         Me.lblNegChange.Text = DotNetNuke.Services.Localization.Localization.GetString("lblNegChange.Text", Me.LocalResourceFile)
-        Me.pnlCssClass.Visible = Boolean.Parse(chkHighlightChanges.Checked.ToString)
+        Me.pnlCssClass.Visible = chkHighlightChanges.Checked
     End Sub
 
 
