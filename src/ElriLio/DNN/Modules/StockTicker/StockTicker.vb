@@ -221,9 +221,6 @@ Namespace ElriLio.DNN.Modules.StockTicker
                     strResult = objWebService.GetQuote(strStockSymbol)
                     ' * Replace any token with values obtained from the Web Service
                     Dim TempString As String
-                    Dim EC() As Char
-                    ReDim EC(0)
-                    EC(0) = Chr(34)
                     TempString = TrimQuotes(strResult(0))
                     strTemplate = strTemplate.Replace("$(StockSymbol)", TempString)
                     TempString = TrimQuotes(strResult(1))
