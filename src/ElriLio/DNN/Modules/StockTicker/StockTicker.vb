@@ -611,10 +611,10 @@ Namespace ElriLio.DNN.Modules.StockTicker
         ''' <returns>Object</returns>
         ''' <remarks></remarks>
         Private Function FormatChanges(ByVal strValue As String, ByVal strField As String)
-            Dim strNegChange As String = Nothing
-            Dim strPosChange As String = Nothing
+            Dim blnHighlightNegChange As Boolean
+            Dim strPosClass As String = Nothing
             Dim strNegClass As String = Nothing
-            Dim strHighlightChange As String = Nothing
+            Dim blnHighlightPosChange As Boolean
 
             '# Define the string to check for change
             Dim strCheck As String = Left(strValue, 1)
@@ -627,63 +627,63 @@ Namespace ElriLio.DNN.Modules.StockTicker
             '# Determine whether to highlight positive changes
             If Not Settings.Item("PosChange") Is Nothing Then
                 If CType(Me.Settings.Item("HighlightChanges"), String) = "True" Then
-                    strHighlightChange = True
-                    strPosChange = Settings.Item("PosChange").ToString
+                    blnHighlightPosChange = True
+                    strPosClass = Settings.Item("PosChange").ToString
                 Else
-                    strHighlightChange = False
+                    blnHighlightPosChange = False
                 End If
             Else
-                strHighlightChange = False
+                blnHighlightPosChange = False
             End If
             '# Determine whether to highlight negative changes
             If Not Settings.Item("NegChange") Is Nothing Then
                 If CType(Me.Settings.Item("HighlightChanges"), String) = "True" Then
-                    strNegChange = True
+                    blnHighlightNegChange = True
                     strNegClass = Settings.Item("NegChange").ToString
                 Else
-                    strNegChange = False
+                    blnHighlightNegChange = False
                 End If
             Else
-                strNegChange = False
+                blnHighlightNegChange = False
             End If
 
             Select Case strCheck
                 Case "+"
-                    If blnAllowArrowImage AndAlso strHighlightChange = True AndAlso strField = "Price" Then
-                        Return "<img src=""" & Me.TemplateSourceDirectory & "\up.gif""><span class=""" & strPosChange & """>" & strValue & "</span>"
-                    ElseIf blnAllowArrowImage AndAlso strHighlightChange = True AndAlso strField <> "Price" Then
-                        Return "<span class=""" & strPosChange & """>" & strValue & "</span>"
-                    ElseIf blnAllowArrowImage AndAlso strHighlightChange = False AndAlso strField = "Price" Then
+                    If blnAllowArrowImage AndAlso blnHighlightPosChange = True AndAlso strField = "Price" Then
+                        Return "<img src=""" & Me.TemplateSourceDirectory & "\up.gif""><span class=""" & strPosClass & """>" & strValue & "</span>"
+                    ElseIf blnAllowArrowImage AndAlso blnHighlightPosChange = True AndAlso strField <> "Price" Then
+                        Return "<span class=""" & strPosClass & """>" & strValue & "</span>"
+                    ElseIf blnAllowArrowImage AndAlso blnHighlightPosChange = False AndAlso strField = "Price" Then
                         Return "<img src=""" & Me.TemplateSourceDirectory & "\up.gif"">" & strValue
-                    ElseIf blnAllowArrowImage AndAlso strHighlightChange = False AndAlso strField <> "Price" Then
+                    ElseIf blnAllowArrowImage AndAlso blnHighlightPosChange = False AndAlso strField <> "Price" Then
                         Return strValue
-                    ElseIf blnAllowArrowImage = False AndAlso strHighlightChange = True AndAlso strField = "Price" Then
-                        Return "<span class=""" & strPosChange & """>" & strValue & "</span>"
-                    ElseIf blnAllowArrowImage = False AndAlso strHighlightChange = True AndAlso strField <> "Price" Then
-                        Return "<span class=""" & strPosChange & """>" & strValue & "</span>"
-                    ElseIf blnAllowArrowImage = False AndAlso strHighlightChange = False AndAlso strField = "Price" Then
+                    ElseIf blnAllowArrowImage = False AndAlso blnHighlightPosChange = True AndAlso strField = "Price" Then
+                        Return "<span class=""" & strPosClass & """>" & strValue & "</span>"
+                    ElseIf blnAllowArrowImage = False AndAlso blnHighlightPosChange = True AndAlso strField <> "Price" Then
+                        Return "<span class=""" & strPosClass & """>" & strValue & "</span>"
+                    ElseIf blnAllowArrowImage = False AndAlso blnHighlightPosChange = False AndAlso strField = "Price" Then
                         Return strValue
-                    ElseIf blnAllowArrowImage = False AndAlso strHighlightChange = False AndAlso strField <> "Price" Then
+                    ElseIf blnAllowArrowImage = False AndAlso blnHighlightPosChange = False AndAlso strField <> "Price" Then
                         Return strValue
                     Else
                         Return strValue
                     End If
                 Case "-"
-                    If blnAllowArrowImage AndAlso strNegChange = True AndAlso strField = "Price" Then
+                    If blnAllowArrowImage AndAlso blnHighlightNegChange = True AndAlso strField = "Price" Then
                         Return "<img src=""" & Me.TemplateSourceDirectory & "\dn.gif""><span class=""" & strNegClass & """>" & strValue & "</span>"
-                    ElseIf blnAllowArrowImage AndAlso strNegChange = True AndAlso strField <> "Price" Then
+                    ElseIf blnAllowArrowImage AndAlso blnHighlightNegChange = True AndAlso strField <> "Price" Then
                         Return "<span class=""" & strNegClass & """>(" & strValue & ")</span>"
-                    ElseIf blnAllowArrowImage AndAlso strNegChange = False AndAlso strField = "Price" Then
+                    ElseIf blnAllowArrowImage AndAlso blnHighlightNegChange = False AndAlso strField = "Price" Then
                         Return "<img src=""" & Me.TemplateSourceDirectory & "\dn.gif"">" & strValue
-                    ElseIf blnAllowArrowImage AndAlso strNegChange = False AndAlso strField <> "Price" Then
+                    ElseIf blnAllowArrowImage AndAlso blnHighlightNegChange = False AndAlso strField <> "Price" Then
                         Return "(" & strValue & ")"
-                    ElseIf blnAllowArrowImage = False AndAlso strNegChange = True AndAlso strField = "Price" Then
+                    ElseIf blnAllowArrowImage = False AndAlso blnHighlightNegChange = True AndAlso strField = "Price" Then
                         Return "<span class=""" & strNegClass & """>" & strValue & "</span>"
-                    ElseIf blnAllowArrowImage = False AndAlso strNegChange = True AndAlso strField <> "Price" Then
+                    ElseIf blnAllowArrowImage = False AndAlso blnHighlightNegChange = True AndAlso strField <> "Price" Then
                         Return "<span class=""" & strNegClass & """>(" & strValue & ")</span>"
-                    ElseIf blnAllowArrowImage = False AndAlso strNegChange = False AndAlso strField = "Price" Then
+                    ElseIf blnAllowArrowImage = False AndAlso blnHighlightNegChange = False AndAlso strField = "Price" Then
                         Return strValue
-                    ElseIf blnAllowArrowImage = False AndAlso strNegChange = False AndAlso strField <> "Price" Then
+                    ElseIf blnAllowArrowImage = False AndAlso blnHighlightNegChange = False AndAlso strField <> "Price" Then
                         Return "(" & strValue & ")"
                     Else
                         Return strValue
