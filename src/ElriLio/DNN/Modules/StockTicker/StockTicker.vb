@@ -74,9 +74,9 @@ Namespace ElriLio.DNN.Modules.StockTicker
             Dim Invalid As Boolean = True
             Try
 
-                Dim strProductVersion As String = Me.Settings("DynamicInitialUpgrade")
+                Dim strInitialMessageShown As String = Me.Settings("DynamicInitialUpgrade")
 
-                If strProductVersion <> "Yes" Then
+                If strInitialMessageShown <> "Yes" Then
                     Dim strDNNLogo As String = PortalSettings.PortalAlias.HTTPAlias.ToString + "/desktopmodules/Stock Quotes/Finance_DotNetNuke_Module1.jpg"
                     If Left(strDNNLogo, 4) <> "http" Then
                         strDNNLogo = "http://" & strDNNLogo
